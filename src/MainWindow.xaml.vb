@@ -169,7 +169,7 @@ Class MainWindow
 
     Private Sub Client_DownloadProgressChanged(sender As Object, e As DownloadProgressChangedEventArgs) Handles Client.DownloadProgressChanged
         pb_progress.Value = e.BytesReceived + alrBytes
-        lastFileBytes = CInt(e.TotalBytesToReceive)
+        lastFileBytes = e.TotalBytesToReceive
 
         LBL_header.Text = GetFileSize(e.BytesReceived + alrBytes) & " von " & GetFileSize(totalBytes) & " | Datei " & actFile & " von " & filesToDo.Count & vbNewLine & filesToDo.Item(actFile).v_filename
     End Sub

@@ -214,6 +214,11 @@ Class MainWindow
         Return full
     End Function
     Private Sub Client_DownloadFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs) Handles Client.DownloadFileCompleted
+        If e.Error IsNot Nothing Then
+            stopp = True
+            MsgBox("Datei " & filesToDo.Item(actFile).v_filename & " konnte nicht heruntergeladen werden. Bitte prüfe die Verbindung zum Server und versuche es später erneut. Sollte dieser Fehler öfter auftreten, wende dich bitte an den Support der Software." & vbNewLine & vbNewLine & e.Error.Message)
+            End
+        End If
         Dim thr As New Thread(AddressOf DLFlCompl)
         thr.Start(actFile)
         list.Add(thr)

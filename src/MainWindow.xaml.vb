@@ -173,33 +173,33 @@ Class MainWindow
 
         LBL_header.Text = GetFileSize(e.BytesReceived + alrBytes) & " von " & GetFileSize(totalBytes) & " | Datei " & actFile & " von " & filesToDo.Count & vbNewLine & filesToDo.Item(actFile).v_filename
     End Sub
-    Public Sub DLFlCompl(af As Object)
-        Dim FileName As String = ""
-        Dim DFl As DownloadFile = Nothing
+    Public Sub CheckAndMoveFile(fileIndex As Object)
+        Dim targetPath As String = ""
+        Dim file As DownloadFile = Nothing
         Try
-            DFl = filesToDo.Item(af)
-            If Hash_generator("md5", Path.Combine(basePath, "tmp" & CInt(af) & ".tmp")) = DFl.v_hash Then
+            file = filesToDo.Item(fileIndex)
+            If Hash_generator("md5", Path.Combine(basePath, "tmp" & CInt(fileIndex) & ".tmp")) = file.v_hash Then
 
-                FileName = GetTargetPath(DFl.v_filename)
-                Dim dir As String = Path.GetDirectoryName(FileName)
+                targetPath = GetTargetPath(file.v_filename)
+                Dim dir As String = Path.GetDirectoryName(targetPath)
                 If My.Computer.FileSystem.DirectoryExists(dir) = False Then
                     My.Computer.FileSystem.CreateDirectory(dir)
                 End If
 
-                If My.Computer.FileSystem.FileExists(FileName) Then
-                    My.Computer.FileSystem.DeleteFile(FileName)
+                If My.Computer.FileSystem.FileExists(targetPath) Then
+                    My.Computer.FileSystem.DeleteFile(targetPath)
                 End If
-                My.Computer.FileSystem.MoveFile(Path.Combine(basePath, "tmp" & CInt(af) & ".tmp"), FileName, True)
+                My.Computer.FileSystem.MoveFile(Path.Combine(basePath, "tmp" & CInt(fileIndex) & ".tmp"), targetPath, True)
             Else
                 stopp = True
 
-                MsgBox("Datei " & DFl.v_filename & " wurde fehlerhaft heruntergeladen. Dies daran liegen, dass die Verbindung zum Server gestört wurde oder während dem Download eine neue Version hochgeladen wurde. Sollte dieser Fehler öfter auftreten, wende dich bitte an den Support der Software. Versuche erneut.")
+                MsgBox("Datei " & file.v_filename & " wurde fehlerhaft heruntergeladen. Dies daran liegen, dass die Verbindung zum Server gestört wurde oder während dem Download eine neue Version hochgeladen wurde. Sollte dieser Fehler öfter auftreten, wende dich bitte an den Support der Software. Versuche erneut.")
                 Process.Start(Environment.GetCommandLineArgs(0))
                 End
             End If
         Catch ex As Exception
             stopp = True
-            MsgBox("Fehler beim Überschreiben von " & DFl.v_filename & ". Ist das Programm bzw eines der Programme noch geöffnet? Wenn ja, bitte schließen und dann auf OK drücken. Sollte die Fehlermeldung dann erneut auftreten, bitte an den Support der Software wenden." & vbNewLine & vbNewLine & ex.Message & vbNewLine & ex.StackTrace)
+            MsgBox("Fehler beim Überschreiben von " & file.v_filename & ". Ist das Programm bzw eines der Programme noch geöffnet? Wenn ja, bitte schließen und dann auf OK drücken. Sollte die Fehlermeldung dann erneut auftreten, bitte an den Support der Software wenden." & vbNewLine & vbNewLine & ex.Message & vbNewLine & ex.StackTrace)
             Process.Start(Environment.GetCommandLineArgs(0))
             End
         End Try
@@ -219,7 +219,7 @@ Class MainWindow
             MsgBox("Datei " & filesToDo.Item(actFile).v_filename & " konnte nicht heruntergeladen werden. Bitte prüfe die Verbindung zum Server und versuche es später erneut. Sollte dieser Fehler öfter auftreten, wende dich bitte an den Support der Software." & vbNewLine & vbNewLine & e.Error.Message)
             End
         End If
-        Dim thr As New Thread(AddressOf DLFlCompl)
+        Dim thr As New Thread(AddressOf CheckAndMoveFile)
         thr.Start(actFile)
         list.Add(thr)
         alrBytes += lastFileBytes

@@ -29,7 +29,7 @@ Class MainWindow
     Private WithEvents Client As New WebClient
 
     Private stopp As Boolean = False
-    Dim list As New List(Of Thread)
+    Dim moveThreads As New List(Of Thread)
     Private Sub MainWindow_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
         Try
             Me.Height = 216
@@ -59,7 +59,7 @@ Class MainWindow
                                                    pb_progress.Maximum = data.v_files.Count
                                                End Sub)
 
-                             Dim actFile As Integer = 0
+                             Dim checkedFiles As Integer = 0
                              For Each file As DownloadFile In data.v_files
                                  Dim targetPath As String = GetTargetPath(file.v_filename)
                                  If My.Computer.FileSystem.FileExists(targetPath) Then
@@ -74,9 +74,9 @@ Class MainWindow
                                          installer = True
                                      End If
                                  End If
-                                 actFile += 1
+                                 checkedFiles += 1
                                  Dispatcher.Invoke(Sub()
-                                                       pb_progress.Value = actFile
+                                                       pb_progress.Value = checkedFiles
                                                    End Sub)
                              Next
 
@@ -144,7 +144,7 @@ Class MainWindow
                               End Sub)
 
             If filesToDo.Count = actFile Then
-                For Each th In list
+                For Each th In moveThreads
                     th.Join()
                 Next
                 MsgBox("Die Karte wurde erfolgreich heruntergeladen.")
@@ -221,7 +221,7 @@ Class MainWindow
         End If
         Dim thr As New Thread(AddressOf CheckAndMoveFile)
         thr.Start(actFile)
-        list.Add(thr)
+        moveThreads.Add(thr)
         alrBytes += lastFileBytes
         actFile += 1
         Call NextFile()

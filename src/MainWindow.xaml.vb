@@ -83,8 +83,6 @@ Class MainWindow
                              If filesToDo.Count = 0 Then
                                  MsgBox("Kein Update vorhanden.")
                                  End
-                             Else
-
                              End If
 
                              Dispatcher.Invoke(Sub()
